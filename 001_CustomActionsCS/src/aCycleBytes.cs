@@ -172,11 +172,11 @@ namespace CustomActionsCS
                         var b = (Int16)(buff[idx] + rVal);
                         if (b > 255)
                         {
-                            b -= 255;
+                            b -= 256;
                         }
                         else if (b < 0)
                         {
-                            b += 255;
+                            b += 256;
                         }
 
                         buff[idx] = (byte)b;
