@@ -24,6 +24,10 @@ Friend Class Win32
     Friend Shared Function DragQueryFile(ByVal hDrop As IntPtr, ByVal iFile As UInteger, <Out()> ByVal lpszFile As StringBuilder, ByVal cch As UInteger) As UInteger
     End Function
 
+    <DllImport("ole32.dll")> _
+    Friend Shared Sub ReleaseStgMedium(ByRef pmedium As STGMEDIUM)
+    End Sub
+
     <DllImport("user32.dll")> _
     Friend Shared Function SetMenuItemBitmaps(ByVal hMenu As IntPtr, ByVal uPosition As UInteger, ByVal uFlags As UInteger, ByVal hBitmapUnchecked As IntPtr, ByVal hBitmapChecked As IntPtr) As Boolean
     End Function
