@@ -155,41 +155,39 @@ namespace CustomActionsCS
             if (_opt.Value == 0)
                 return input.SwapStreamsAndReturn("Value is set to zero, no cycling is needed!", false, false);
 
+            // Get a reference to the source and destination streams
+            Stream sourceFile = input.InputStream;
+            Stream destFile = input.OutputStream;
+
+            // Amount to cycle each byte by
+            Int16 rVal = _opt.Value;
+
+            byte[] buff = new byte[100000];
+            int rBytes = 0;
+            while ((rBytes = sourceFile.Read(buff, 0, buff.Length)) > 0)
             {
-                // Get a reference to the source and destination streams
-                Stream sourceFile = input.InputStream;
-                Stream destFile = input.OutputStream;
-
-                // Amount to cycle each byte by
-                Int16 rVal = _opt.Value;
-
-                byte[] buff = new byte[100000];
-                int rBytes = 0;
-                while ((rBytes = sourceFile.Read(buff, 0, 100000)) > 0)
+                for (int idx = 0; idx < rBytes; idx++)
                 {
-                    for (int idx = 0, loopTo = rBytes - 1; idx <= loopTo; idx++)
+                    var b = (Int16)(buff[idx] + rVal);
+                    if (b > 255)
                     {
-                        var b = (Int16)(buff[idx] + rVal);
-                        if (b > 255)
-                        {
-                            b -= 256;
-                        }
-                        else if (b < 0)
-                        {
-                            b += 256;
-                        }
-
-                        buff[idx] = (byte)b;
+                        b -= 256;
+                    }
+                    else if (b < 0)
+                    {
+                        b += 256;
                     }
 
-                    destFile.Write(buff, 0, rBytes);
+                    buff[idx] = (byte)b;
                 }
 
-                destFile.Flush();
-                input.WasModified = true;
-
-                return input;
+                destFile.Write(buff, 0, rBytes);
             }
+
+            destFile.Flush();
+            input.WasModified = true;
+
+            return input;
         }
 
         #endregion
