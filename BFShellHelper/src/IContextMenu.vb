@@ -13,7 +13,7 @@ Friend Class Win32
     End Function
 
     <DllImport("user32.dll", EntryPoint:="InsertMenu", CharSet:=CharSet.Auto, SetLastError:=True)> _
-    Friend Shared Function InsertMenu(ByVal hMenu As IntPtr, ByVal uPosition As Integer, ByVal uFlags As Integer, ByVal uIDNewItem As Integer, <MarshalAs(UnmanagedType.LPTStr)> ByVal lpNewItem As [String]) As Boolean
+    Friend Shared Function InsertMenu(ByVal hMenu As IntPtr, ByVal uPosition As Integer, ByVal uFlags As Integer, ByVal uIDNewItem As Integer, <MarshalAs(UnmanagedType.LPTStr)> ByVal lpNewItem As String) As Boolean
     End Function
 
     ''' <summary>
@@ -127,7 +127,7 @@ Friend Class Win32
     End Structure
 
     <Flags()> _
-            Friend Enum MenuFlags As Int32
+    Friend Enum MenuFlags As Int32
         MF_BYPOSITION = &H400
         MF_REMOVE = &H1000
         MF_SEPARATOR = &H800
